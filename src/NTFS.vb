@@ -135,6 +135,7 @@ Public Class NTFS
             intResult = SetEntriesInAcl(1, ExpAccess, pAcl, ppsidOwner)
         End If
         If intResult <> 0 Then
+            LocalFree(ppSecurityDescriptor)
             lpwin32error = New ComponentModel.Win32Exception(CType(intResult, Integer))
             Throw New Exception(lpwin32error.Message)
         End If
@@ -150,6 +151,8 @@ Public Class NTFS
             intResult = SetNamedSecurityInfo(strPath, SE_FILE_OBJECT, DACL_SECURITY_INFORMATION, New IntPtr, New IntPtr, ppsidOwner, New IntPtr)
         End If
         If intResult <> 0 Then
+            LocalFree(ppsidOwner)
+            LocalFree(ppSecurityDescriptor)
             lpwin32error = New ComponentModel.Win32Exception(CType(intResult, Integer))
             Throw New Exception(lpwin32error.Message)
         End If
@@ -185,6 +188,7 @@ Public Class NTFS
         End If
         'set the pointer to the current ACL.
         Dim pCurrentAcl As IntPtr = tmpppsidOwner
+        Dim pDacl As IntPtr = tmpppsidOwner 'lies inside the security descriptor and is freed with it
 
         'Then, the current ACL is cleared to start the permissions fresh.  If Replace is false, then the cleared ACL is discarded and the
         'original one re-established when Setacl is called.  This way, existing perms are merged with new perms, and the new ones added.
@@ -210,13 +214,18 @@ Public Class NTFS
 
             'Create a new ACL that merges the new ACE into the existing DACL.
             intResult = SetEntriesInAcl(1, ExpAccess, pCurrentAcl, tmpppsidOwner)
+            If pCurrentAcl <> pDacl Then LocalFree(pCurrentAcl)
             pCurrentAcl = tmpppsidOwner
-            If intResult <> 0 Then Throw New Exception("Error building explicit access for user:" & access.userName)
+            If intResult <> 0 Then
+                LocalFree(ppSecurityDescriptor)
+                Throw New Exception("Error building explicit access for user:" & access.userName)
+            End If
         Next
 
         ' Failures inside the loop have already thrown. This only reports a failure left from the
         ' Replace call when accessList is empty.
         If intResult <> 0 Then
+            LocalFree(ppSecurityDescriptor)
             lpwin32error = New ComponentModel.Win32Exception(CType(intResult, Integer))
             Throw New Exception(lpwin32error.Message)
         End If
@@ -233,11 +242,13 @@ Public Class NTFS
         End If
 
         If intResult <> 0 Then
+            If pCurrentAcl <> pDacl Then LocalFree(pCurrentAcl)
+            LocalFree(ppSecurityDescriptor)
             lpwin32error = New ComponentModel.Win32Exception(CType(intResult, Integer))
             Throw New Exception(lpwin32error.Message)
         End If
         'Free memory. 
-        LocalFree(pCurrentAcl)
+        If pCurrentAcl <> pDacl Then LocalFree(pCurrentAcl)
         LocalFree(ppSecurityDescriptor)
     End Sub
     'You could create access lists for all combinations of users and objects that you need to set permissions to, 

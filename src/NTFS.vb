@@ -93,7 +93,7 @@ Public Class NTFS
         Dim ExpAccess As NTFS.EXPLICIT_ACCESS
         Dim pAcl As IntPtr
         Dim ppSecurityDescriptor As IntPtr
-        Dim ppsidOwner As IntPtr
+        Dim pNewAcl As IntPtr
 
         'Check the directory or file exists.
         If Not Directory.Exists(strPath) Then 'see if the path refers to a file
@@ -130,9 +130,9 @@ Public Class NTFS
         If Replace Then
             ' A null old ACL makes the new ACL hold just this one entry. Otherwise existing
             ' entries are kept, and SET_ACCESS replaces any existing entry for this account.
-            intResult = SetEntriesInAcl(1, ExpAccess, New IntPtr, ppsidOwner) 'intResult will be zero if the function succeeds
+            intResult = SetEntriesInAcl(1, ExpAccess, New IntPtr, pNewAcl) 'intResult will be zero if the function succeeds
         Else
-            intResult = SetEntriesInAcl(1, ExpAccess, pAcl, ppsidOwner)
+            intResult = SetEntriesInAcl(1, ExpAccess, pAcl, pNewAcl)
         End If
         If intResult <> 0 Then
             LocalFree(ppSecurityDescriptor)
@@ -146,19 +146,19 @@ Public Class NTFS
         If Replace Then
             ' The PROTECTED flag blocks inherited entries, so Replace leaves exactly the new entry
             ' in force.
-            intResult = SetNamedSecurityInfo(strPath, SE_FILE_OBJECT, PROTECTED_DACL_SECURITY_INFORMATION Or DACL_SECURITY_INFORMATION, New IntPtr, New IntPtr, ppsidOwner, New IntPtr)
+            intResult = SetNamedSecurityInfo(strPath, SE_FILE_OBJECT, PROTECTED_DACL_SECURITY_INFORMATION Or DACL_SECURITY_INFORMATION, New IntPtr, New IntPtr, pNewAcl, New IntPtr)
         Else
-            intResult = SetNamedSecurityInfo(strPath, SE_FILE_OBJECT, DACL_SECURITY_INFORMATION, New IntPtr, New IntPtr, ppsidOwner, New IntPtr)
+            intResult = SetNamedSecurityInfo(strPath, SE_FILE_OBJECT, DACL_SECURITY_INFORMATION, New IntPtr, New IntPtr, pNewAcl, New IntPtr)
         End If
         If intResult <> 0 Then
-            LocalFree(ppsidOwner)
+            LocalFree(pNewAcl)
             LocalFree(ppSecurityDescriptor)
             lpwin32error = New ComponentModel.Win32Exception(CType(intResult, Integer))
             Throw New Exception(lpwin32error.Message)
         End If
 
         'Free memory. 
-        LocalFree(ppsidOwner)
+        LocalFree(pNewAcl)
         LocalFree(ppSecurityDescriptor)
     End Sub
     ''' <summary>
@@ -174,28 +174,28 @@ Public Class NTFS
 
         'Get a pointer to the existing DACL.
         Dim ppSecurityDescriptor As IntPtr 'pointer to the security descriptor
-        Dim tmpppsidOwner As IntPtr 'used for tmp storage after a call
+        Dim pAcl As IntPtr 'used for tmp storage after a call
         Dim intResult As Object 'holds the result of a WIN api
         Dim lpwin32error As ComponentModel.Win32Exception 'used to throw an error code given the api result code returned
         Dim access As NTFS.AccessList 'temporary access list holder
         Dim ExpAccess As NTFS.EXPLICIT_ACCESS 'explicit access structure being used to build ACL
 
         'Get a pointer to the existing DACL.
-        intResult = GetNamedSecurityInfo(strPath, SE_FILE_OBJECT, DACL_SECURITY_INFORMATION, New IntPtr, New IntPtr, tmpppsidOwner, New IntPtr, ppSecurityDescriptor)
+        intResult = GetNamedSecurityInfo(strPath, SE_FILE_OBJECT, DACL_SECURITY_INFORMATION, New IntPtr, New IntPtr, pAcl, New IntPtr, ppSecurityDescriptor)
         If intResult <> 0 Then
             lpwin32error = New ComponentModel.Win32Exception(CType(intResult, Integer))
             Throw New Exception(lpwin32error.Message)
         End If
         'set the pointer to the current ACL.
-        Dim pCurrentAcl As IntPtr = tmpppsidOwner
-        Dim pDacl As IntPtr = tmpppsidOwner 'lies inside the security descriptor and is freed with it
+        Dim pCurrentAcl As IntPtr = pAcl
+        Dim pDacl As IntPtr = pAcl 'lies inside the security descriptor and is freed with it
 
         'Then, the current ACL is cleared to start the permissions fresh.  If Replace is false, then the cleared ACL is discarded and the
         'original one re-established when Setacl is called.  This way, existing perms are merged with new perms, and the new ones added.
         If Replace Then
-            intResult = SetEntriesInAcl(1, ExpAccess, New IntPtr, tmpppsidOwner)
+            intResult = SetEntriesInAcl(1, ExpAccess, New IntPtr, pAcl)
             ' With Replace the loop builds on this ACL instead of the object's existing DACL.
-            pCurrentAcl = tmpppsidOwner
+            pCurrentAcl = pAcl
         End If
         'set the new acls found in accessList
 
@@ -213,9 +213,9 @@ Public Class NTFS
             End Select
 
             'Create a new ACL that merges the new ACE into the existing DACL.
-            intResult = SetEntriesInAcl(1, ExpAccess, pCurrentAcl, tmpppsidOwner)
+            intResult = SetEntriesInAcl(1, ExpAccess, pCurrentAcl, pAcl)
             If pCurrentAcl <> pDacl Then LocalFree(pCurrentAcl)
-            pCurrentAcl = tmpppsidOwner
+            pCurrentAcl = pAcl
             If intResult <> 0 Then
                 LocalFree(ppSecurityDescriptor)
                 Throw New Exception("Error building explicit access for user:" & access.userName)

@@ -88,7 +88,7 @@ Public Class NTFS
     ''' entry and inheriting nothing from its parents.
     ''' </summary>
     Public Shared Sub SetPermissions(ByRef strPath As String, ByVal strUserName As String, ByVal Perm As NTFSPerms, ByVal Replace As Boolean)
-        Dim intResult As Object
+        Dim intResult As Integer
         Dim lpwin32error As ComponentModel.Win32Exception
         Dim ExpAccess As NTFS.EXPLICIT_ACCESS
         Dim pAcl As IntPtr
@@ -110,7 +110,7 @@ Public Class NTFS
         'Get a pointer to the existing DACL.
         intResult = GetNamedSecurityInfo(strPath, SE_FILE_OBJECT, DACL_SECURITY_INFORMATION, New IntPtr, New IntPtr, pAcl, New IntPtr, ppSecurityDescriptor)
         If intResult <> 0 Then
-            lpwin32error = New ComponentModel.Win32Exception(CType(intResult, Integer))
+            lpwin32error = New ComponentModel.Win32Exception(intResult)
             Throw New Exception(lpwin32error.Message)
         End If
 
@@ -136,7 +136,7 @@ Public Class NTFS
         End If
         If intResult <> 0 Then
             LocalFree(ppSecurityDescriptor)
-            lpwin32error = New ComponentModel.Win32Exception(CType(intResult, Integer))
+            lpwin32error = New ComponentModel.Win32Exception(intResult)
             Throw New Exception(lpwin32error.Message)
         End If
         'Attach the new ACL as the object's DACL.
@@ -153,7 +153,7 @@ Public Class NTFS
         If intResult <> 0 Then
             LocalFree(pNewAcl)
             LocalFree(ppSecurityDescriptor)
-            lpwin32error = New ComponentModel.Win32Exception(CType(intResult, Integer))
+            lpwin32error = New ComponentModel.Win32Exception(intResult)
             Throw New Exception(lpwin32error.Message)
         End If
 
@@ -175,7 +175,7 @@ Public Class NTFS
         'Get a pointer to the existing DACL.
         Dim ppSecurityDescriptor As IntPtr 'pointer to the security descriptor
         Dim pAcl As IntPtr 'used for tmp storage after a call
-        Dim intResult As Object 'holds the result of a WIN api
+        Dim intResult As Integer 'holds the result of a WIN api
         Dim lpwin32error As ComponentModel.Win32Exception 'used to throw an error code given the api result code returned
         Dim access As NTFS.AccessList 'temporary access list holder
         Dim ExpAccess As NTFS.EXPLICIT_ACCESS 'explicit access structure being used to build ACL
@@ -183,7 +183,7 @@ Public Class NTFS
         'Get a pointer to the existing DACL.
         intResult = GetNamedSecurityInfo(strPath, SE_FILE_OBJECT, DACL_SECURITY_INFORMATION, New IntPtr, New IntPtr, pAcl, New IntPtr, ppSecurityDescriptor)
         If intResult <> 0 Then
-            lpwin32error = New ComponentModel.Win32Exception(CType(intResult, Integer))
+            lpwin32error = New ComponentModel.Win32Exception(intResult)
             Throw New Exception(lpwin32error.Message)
         End If
         'set the pointer to the current ACL.
@@ -226,7 +226,7 @@ Public Class NTFS
         ' Replace call when accessList is empty.
         If intResult <> 0 Then
             LocalFree(ppSecurityDescriptor)
-            lpwin32error = New ComponentModel.Win32Exception(CType(intResult, Integer))
+            lpwin32error = New ComponentModel.Win32Exception(intResult)
             Throw New Exception(lpwin32error.Message)
         End If
         'Attach the new ACL as the object's DACL.
@@ -244,7 +244,7 @@ Public Class NTFS
         If intResult <> 0 Then
             If pCurrentAcl <> pDacl Then LocalFree(pCurrentAcl)
             LocalFree(ppSecurityDescriptor)
-            lpwin32error = New ComponentModel.Win32Exception(CType(intResult, Integer))
+            lpwin32error = New ComponentModel.Win32Exception(intResult)
             Throw New Exception(lpwin32error.Message)
         End If
         'Free memory. 

@@ -49,7 +49,7 @@ Public Class NTFS
     ''' 3 = CONTAINER_INHERIT_ACE Or OBJECT_INHERIT_ACE, so both subfolders and files inherit the
     ''' entry.
     ''' </summary>
-    Private Const ThisFolderSubfolderandFiles As Integer = 3
+    Private Const ThisFolderSubfolderandFiles As Integer = CONTAINER_INHERIT_ACE Or OBJECT_INHERIT_ACE
 
     ' object specific access rights
     Private Const FILE_WRITE_DATA As Integer = 2
